@@ -29,7 +29,7 @@ Partial Public Class _Default
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ScriptManager As Global.Telerik.Web.UI.RadScriptManager
+    Protected ScriptManager As Global.Telerik.Web.UI.RadScriptManager
 
     '''<summary>
     '''grdEmpData control.

@@ -26,9 +26,9 @@ Partial Class _Default
         ' A category other than "EI" or "EX" leaves the nested grid without a data source.
         Select Case categoryId
             Case "EI"
-                DirectCast(source, RadGrid).DataSource = GetEIDataTable()
+                DirectCast(source, RadGrid).DataSource = New DataView(GetEIDataTable(), "EmployeeNo = " & parentEmpNo, "", DataViewRowState.CurrentRows).ToTable()
             Case "EX"
-                DirectCast(source, RadGrid).DataSource = GetEXDataTable()
+                DirectCast(source, RadGrid).DataSource = New DataView(GetEXDataTable(), "EmployeeNo = " & parentEmpNo, "", DataViewRowState.CurrentRows).ToTable()
         End Select
     End Sub
 

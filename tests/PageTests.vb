@@ -40,7 +40,7 @@ Public Class PageTests
         Assert.EndsWith(".xls", response.Content.Headers.ContentDisposition.FileName)
         Dim export As String = Text(response)
         Assert.DoesNotContain("__doPostBack", export)
-        Assert.Equal({1, 1, 1, 1, 2, 2, 3, 3}, {"12345</td><td>EI<", "12345</td><td>EX<", "67890</td><td>EI<", "67890</td><td>EX<",
+        Assert.Equal({1, 1, 1, 1, 1, 1, 2, 2}, {"12345</td><td>EI<", "12345</td><td>EX<", "67890</td><td>EI<", "67890</td><td>EX<",
             "12345</td><td>Houston</td><td>TX<", "67890</td><td>Dallas</td><td>TX1<", "10/09/1977</td><td>Full Name 1<",
             "04/20/1980</td><td>Full Name 2<"}.Select(Function(row) Regex.Matches(export, row).Count))
     End Sub
@@ -65,9 +65,9 @@ Public Class PageTests
     <Fact>
     Public Sub ExpandingACategoryShowsItsNestedGrid()
         Dim page As String = Toggle(Toggle(Home(), "<td>67890</td>"), "<td>67890</td><td>EX</td>")
-        Assert.Contains("<th>City</th><th>State</th></tr><tr><td>12345</td><td>Houston</td><td>TX</td></tr><tr><td>67890</td><td>Dallas</td><td>TX1</td>", page)
+        Assert.Contains("<th>City</th><th>State</th></tr><tr><td>67890</td><td>Dallas</td><td>TX1</td></tr></table>", page)
         page = Toggle(page, "<td>67890</td><td>EI</td>")
-        Assert.Contains("<table><tr><th>EmployeeNo</th><th>DoB</th><th>FullName</th></tr><tr><td>12345</td><td>10/09/1977</td>", page)
+        Assert.Contains("<table><tr><th>EmployeeNo</th><th>DoB</th><th>FullName</th></tr><tr><td>67890</td><td>04/20/1980</td><td>Full Name 2</td></tr></table>", page)
         Assert.Contains("Dallas", page)
     End Sub
 

@@ -26,9 +26,9 @@ Partial Class _Default
         ' A category other than "EI" or "EX" leaves the nested grid without a data source.
         Select Case categoryId
             Case "EI"
-                DirectCast(source, RadGrid).DataSource = New DataView(GetEIDataTable(), "EmployeeNo = " & parentEmpNo, "", DataViewRowState.CurrentRows).ToTable()
+                currentGrid.DataSource = New DataView(GetEIDataTable(), "EmployeeNo = " & parentEmpNo, "", DataViewRowState.CurrentRows).ToTable()
             Case "EX"
-                DirectCast(source, RadGrid).DataSource = New DataView(GetEXDataTable(), "EmployeeNo = " & parentEmpNo, "", DataViewRowState.CurrentRows).ToTable()
+                currentGrid.DataSource = New DataView(GetEXDataTable(), "EmployeeNo = " & parentEmpNo, "", DataViewRowState.CurrentRows).ToTable()
         End Select
     End Sub
 
@@ -37,7 +37,7 @@ Partial Class _Default
 
         ' EmployeeNo must be listed as a data key of the parent table view for GetDataKeyValue to
         ' return it.
-        Dim empNo As Integer = CInt(DirectCast(parentItem, GridEditableItem).GetDataKeyValue("EmployeeNo"))
+        Dim empNo As Integer = CInt(parentItem.GetDataKeyValue("EmployeeNo"))
 
         Select Case e.DetailTableView.Name
             Case "Category"

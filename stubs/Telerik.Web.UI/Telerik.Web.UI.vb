@@ -140,7 +140,7 @@ Public Class GridTableView
     End Function
 End Class
 
-Public Class GridEditableItem
+Public Class GridDataItem
     Inherits TableRow
 
     Friend ReadOnly Columns As New Dictionary(Of String, TableCell)
@@ -167,10 +167,6 @@ Public Class GridEditableItem
         End If
         MyBase.RenderContents(writer)
     End Sub
-End Class
-
-Public Class GridDataItem
-    Inherits GridEditableItem
 End Class
 
 ''' <summary>The row under a data row that holds its detail table views or its nested view.</summary>
